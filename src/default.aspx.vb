@@ -327,61 +327,62 @@ Public Class logins_saml_default_aspx
         Dim SqlString As String = ""
     
         ' The provider prefix lets OleDb use the same SQL Server connection string.
-        Dim sqlConnection As New OleDbConnection("Provider=SQLNCLI11;" & System.Configuration.ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
-        sqlConnection.Open()
+        Using sqlConnection As New OleDbConnection("Provider=SQLNCLI11;" & System.Configuration.ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
+            sqlConnection.Open()
 
-        SqlString = "SELECT UserAccounts.UserID, UserAccounts.FirstName, UserAccounts.Surname, UserAccountPolicies.* "
-        SqlString = SqlString & "FROM [UserAccountPolicies] "
-        SqlString = SqlString & "LEFT OUTER JOIN [UserAccountPoliciesACL] ON UserAccountPoliciesACL.UserAccountPolicyID = UserAccountPolicies.UserAccountPolicyID "
-        SqlString = SqlString & "INNER JOIN [UserAccounts] ON UserAccounts.UserID = UserAccountPoliciesACL.UserID "
-        SqlString = SqlString & "WHERE (UserAccountPolicies.Enabled = 1) AND (UserAccounts.UserID = ?) "
-        SqlString = SqlString & "UNION ALL "
-        SqlString = SqlString & "SELECT UserAccounts.UserID, UserAccounts.FirstName, UserAccounts.Surname, UserAccountPolicies.* "
-        SqlString = SqlString & "FROM [UserAccountPolicies] "
-        SqlString = SqlString & "LEFT OUTER JOIN [UserAccountPoliciesACL] ON UserAccountPoliciesACL.UserAccountPolicyID = UserAccountPolicies.UserAccountPolicyID "
-        SqlString = SqlString & "LEFT OUTER JOIN SecurityGroupsMembership ON SecurityGroupsMembership.SecurityGroupID = UserAccountPoliciesACL.SecurityGroupID "
-        SqlString = SqlString & "INNER JOIN [UserAccounts] ON UserAccounts.UserID = SecurityGroupsMembership.UserID "
-        SqlString = SqlString & "WHERE (UserAccountPolicies.Enabled = 1) AND (SecurityGroupsMembership.UserID = ?) "
-        SqlString = SqlString & "UNION ALL "
-        SqlString = SqlString & "SELECT UserAccounts.UserID, UserAccounts.FirstName, UserAccounts.Surname, UserAccountPolicies.* "
-        SqlString = SqlString & "FROM [UserAccounts], [UserAccountPolicies] "
-        SqlString = SqlString & "INNER JOIN [UserAccountPoliciesACL] ON UserAccountPoliciesACL.UserAccountPolicyID = UserAccountPolicies.UserAccountPolicyID "
-        ' A UserID of '0' with SecurityGroupID 0 marks a policy for everyone. The cross join with
-        ' UserAccounts yields one row per account, and this branch takes no parameter.
-        SqlString = SqlString & "WHERE (UserAccountPolicies.Enabled = 1) AND (UserAccountPoliciesACL.UserID = '0') AND (UserAccountPoliciesACL.SecurityGroupID = 0) "
-        SqlString = SqlString & "ORDER BY UserAccounts.UserID"
+            SqlString = "SELECT UserAccounts.UserID, UserAccounts.FirstName, UserAccounts.Surname, UserAccountPolicies.* "
+            SqlString = SqlString & "FROM [UserAccountPolicies] "
+            SqlString = SqlString & "LEFT OUTER JOIN [UserAccountPoliciesACL] ON UserAccountPoliciesACL.UserAccountPolicyID = UserAccountPolicies.UserAccountPolicyID "
+            SqlString = SqlString & "INNER JOIN [UserAccounts] ON UserAccounts.UserID = UserAccountPoliciesACL.UserID "
+            SqlString = SqlString & "WHERE (UserAccountPolicies.Enabled = 1) AND (UserAccounts.UserID = ?) "
+            SqlString = SqlString & "UNION ALL "
+            SqlString = SqlString & "SELECT UserAccounts.UserID, UserAccounts.FirstName, UserAccounts.Surname, UserAccountPolicies.* "
+            SqlString = SqlString & "FROM [UserAccountPolicies] "
+            SqlString = SqlString & "LEFT OUTER JOIN [UserAccountPoliciesACL] ON UserAccountPoliciesACL.UserAccountPolicyID = UserAccountPolicies.UserAccountPolicyID "
+            SqlString = SqlString & "LEFT OUTER JOIN SecurityGroupsMembership ON SecurityGroupsMembership.SecurityGroupID = UserAccountPoliciesACL.SecurityGroupID "
+            SqlString = SqlString & "INNER JOIN [UserAccounts] ON UserAccounts.UserID = SecurityGroupsMembership.UserID "
+            SqlString = SqlString & "WHERE (UserAccountPolicies.Enabled = 1) AND (SecurityGroupsMembership.UserID = ?) "
+            SqlString = SqlString & "UNION ALL "
+            SqlString = SqlString & "SELECT UserAccounts.UserID, UserAccounts.FirstName, UserAccounts.Surname, UserAccountPolicies.* "
+            SqlString = SqlString & "FROM [UserAccounts], [UserAccountPolicies] "
+            SqlString = SqlString & "INNER JOIN [UserAccountPoliciesACL] ON UserAccountPoliciesACL.UserAccountPolicyID = UserAccountPolicies.UserAccountPolicyID "
+            ' A UserID of '0' with SecurityGroupID 0 marks a policy for everyone. The cross join with
+            ' UserAccounts is kept to this account's row by the third parameter.
+            SqlString = SqlString & "WHERE (UserAccountPolicies.Enabled = 1) AND (UserAccountPoliciesACL.UserID = '0') AND (UserAccountPoliciesACL.SecurityGroupID = 0) AND (UserAccounts.UserID = ?) "
+            SqlString = SqlString & "ORDER BY UserAccounts.UserID"
 
-        Dim sqlCommand_SelectString As New OleDbCommand(SqlString, sqlConnection)
+            Dim sqlCommand_SelectString As New OleDbCommand(SqlString, sqlConnection)
 
-        sqlCommand_SelectString.Parameters.AddWithValue("@UserID", UserID)
-        ' OleDb binds parameters by position to each "?" marker, not by name. These two values
-        ' fill the first and second branches, in that order.
-        sqlCommand_SelectString.Parameters.AddWithValue("@UserID", UserID)
+            sqlCommand_SelectString.Parameters.AddWithValue("@UserID", UserID)
+            ' OleDb binds parameters by position to each "?" marker, not by name. These three values
+            ' fill the three branches, in that order.
+            sqlCommand_SelectString.Parameters.AddWithValue("@UserID", UserID)
+            sqlCommand_SelectString.Parameters.AddWithValue("@UserID", UserID)
 
-        Dim sqlDataReader_SelectPassword As OleDbDataReader = sqlCommand_SelectString.ExecuteReader()
+            Dim sqlDataReader_SelectPassword As OleDbDataReader = sqlCommand_SelectString.ExecuteReader()
 
-        If sqlDataReader_SelectPassword.HasRows Then
+            If sqlDataReader_SelectPassword.HasRows Then
 
-            ' Rows come ordered by UserID and each one overwrites the session values, so the last
-            ' non-empty value read wins.
-            While sqlDataReader_SelectPassword.Read()
+                ' Rows come ordered by UserID and each one overwrites the session values, so the last
+                ' non-empty value read wins.
+                While sqlDataReader_SelectPassword.Read()
 
-                ' NULL or empty policy values leave the account's own setting in place.
-                If sqlDataReader_SelectPassword("MobileHomePage").ToString() <> "" Then
-                    Session("MobileHomePage") = sqlDataReader_SelectPassword("MobileHomePage").ToString()
-                End If
+                    ' NULL or empty policy values leave the account's own setting in place.
+                    If sqlDataReader_SelectPassword("MobileHomePage").ToString() <> "" Then
+                        Session("MobileHomePage") = sqlDataReader_SelectPassword("MobileHomePage").ToString()
+                    End If
 
-                If sqlDataReader_SelectPassword("MobileMaxRecords").ToString() <> "" Then
-                    Session("MobileMaxRecords") = sqlDataReader_SelectPassword("MobileMaxRecords").ToString()
-                End If
+                    If sqlDataReader_SelectPassword("MobileMaxRecords").ToString() <> "" Then
+                        Session("MobileMaxRecords") = sqlDataReader_SelectPassword("MobileMaxRecords").ToString()
+                    End If
 
-            End While
+                End While
 
-        End If
+            End If
 
-        sqlDataReader_SelectPassword.Dispose()
-        sqlCommand_SelectString.Dispose()
-        sqlConnection.Dispose()
+            sqlDataReader_SelectPassword.Dispose()
+            sqlCommand_SelectString.Dispose()
+        End Using
 
     End Sub
 
