@@ -60,7 +60,7 @@ Public Class logins_saml_default_aspx
             _disableAudienceRestrictionCheck = False
         End If
 
-        Dim issuerToUse As Boolean = False
+        Dim isInResponseTo As Boolean = False
         Dim relayState As String = Nothing
         
         Dim userName As String = Nothing
@@ -96,7 +96,7 @@ Public Class logins_saml_default_aspx
 
         ' The output arguments are filled from the response, with userName taking the assertion's
         ' NameID.
-        ComponentSpace.SAML2.SAMLServiceProvider.ReceiveSSO(Request, issuerToUse, PasswordstateMobile.SystemSettings.SAMLIDPIssuerURL, relayState, userName, sessionIndexes, notOnOrAfter)
+        ComponentSpace.SAML2.SAMLServiceProvider.ReceiveSSO(Request, isInResponseTo, PasswordstateMobile.SystemSettings.SAMLIDPIssuerURL, relayState, userName, sessionIndexes, notOnOrAfter)
 
         
         Dim DecodeType as New System.Text.UTF8Encoding
