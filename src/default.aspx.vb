@@ -99,10 +99,9 @@ Public Class logins_saml_default_aspx
         ComponentSpace.SAML2.SAMLServiceProvider.ReceiveSSO(Request, isInResponseTo, PasswordstateMobile.SystemSettings.SAMLIDPIssuerURL, relayState, userName, sessionIndexes, notOnOrAfter)
 
         
-        Dim DecodeType as New System.Text.UTF8Encoding
         ' Decodes the posted response a second time into the shared document. Input that is not
         ' valid base64 throws here.
-        LoadXml(DecodeType.GetString(Convert.FromBase64String(Request.Form("SAMLResponse"))))
+        LoadXml(Encoding.UTF8.GetString(Convert.FromBase64String(Request.Form("SAMLResponse"))))
             
         Session("SAMLNameID") = userName
     
