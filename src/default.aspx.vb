@@ -350,37 +350,37 @@ Public Class logins_saml_default_aspx
             SqlString = SqlString & "WHERE (UserAccountPolicies.Enabled = 1) AND (UserAccountPoliciesACL.UserID = '0') AND (UserAccountPoliciesACL.SecurityGroupID = 0) AND (UserAccounts.UserID = ?) "
             SqlString = SqlString & "ORDER BY UserAccounts.UserID"
 
-            Dim sqlCommand_SelectString As New OleDbCommand(SqlString, sqlConnection)
+            Dim sqlCommand_Policies As New OleDbCommand(SqlString, sqlConnection)
 
-            sqlCommand_SelectString.Parameters.AddWithValue("@UserID", UserID)
+            sqlCommand_Policies.Parameters.AddWithValue("@UserID", UserID)
             ' OleDb binds parameters by position to each "?" marker, not by name. These three values
             ' fill the three branches, in that order.
-            sqlCommand_SelectString.Parameters.AddWithValue("@UserID", UserID)
-            sqlCommand_SelectString.Parameters.AddWithValue("@UserID", UserID)
+            sqlCommand_Policies.Parameters.AddWithValue("@UserID", UserID)
+            sqlCommand_Policies.Parameters.AddWithValue("@UserID", UserID)
 
-            Dim sqlDataReader_SelectPassword As OleDbDataReader = sqlCommand_SelectString.ExecuteReader()
+            Dim sqlDataReader_Policies As OleDbDataReader = sqlCommand_Policies.ExecuteReader()
 
-            If sqlDataReader_SelectPassword.HasRows Then
+            If sqlDataReader_Policies.HasRows Then
 
                 ' Rows come ordered by UserID and each one overwrites the session values, so the last
                 ' non-empty value read wins.
-                While sqlDataReader_SelectPassword.Read()
+                While sqlDataReader_Policies.Read()
 
                     ' NULL or empty policy values leave the account's own setting in place.
-                    If sqlDataReader_SelectPassword("MobileHomePage").ToString() <> "" Then
-                        Session("MobileHomePage") = sqlDataReader_SelectPassword("MobileHomePage").ToString()
+                    If sqlDataReader_Policies("MobileHomePage").ToString() <> "" Then
+                        Session("MobileHomePage") = sqlDataReader_Policies("MobileHomePage").ToString()
                     End If
 
-                    If sqlDataReader_SelectPassword("MobileMaxRecords").ToString() <> "" Then
-                        Session("MobileMaxRecords") = sqlDataReader_SelectPassword("MobileMaxRecords").ToString()
+                    If sqlDataReader_Policies("MobileMaxRecords").ToString() <> "" Then
+                        Session("MobileMaxRecords") = sqlDataReader_Policies("MobileMaxRecords").ToString()
                     End If
 
                 End While
 
             End If
 
-            sqlDataReader_SelectPassword.Dispose()
-            sqlCommand_SelectString.Dispose()
+            sqlDataReader_Policies.Dispose()
+            sqlCommand_Policies.Dispose()
         End Using
 
     End Sub
