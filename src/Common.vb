@@ -40,11 +40,9 @@ Namespace PasswordstateMobile
             Execute("INSERT INTO [Auditing] (Activity, Description, PasswordListID, PasswordID, Mobile) VALUES (@p0, @p1, @p2, @p3, @p4)", Activity, Description, PasswordListID, PasswordID, Mobile)
         End Sub
 
-        Public ReadOnly Property GetIPAddress As String
-            Get
-                Return HttpContext.Current.Request.UserHostAddress
-            End Get
-        End Property
+        Public Function GetIPAddress() As String
+            Return HttpContext.Current.Request.UserHostAddress
+        End Function
 
         Public Sub SendFailedLoginAttemptAlert(ByVal UserID As String, ByVal Client As String)
             Execute("INSERT INTO [FailedLoginAlerts] (UserID, Client, IPAddress) VALUES (@p0, @p1, @p2)", UserID, Client, GetIPAddress)
